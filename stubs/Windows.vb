@@ -38,8 +38,7 @@ Public Module Windows
     End Function
 
     Private Function NewHandle() As IntPtr
-        Threading.Interlocked.Increment(NextHandle)
-        Return New IntPtr(NextHandle)
+        Return New IntPtr(Threading.Interlocked.Increment(NextHandle))
     End Function
 
     ' Strings reach the program as Mono reads CharSet.Auto on Linux: UTF-8, ending in a zero.
