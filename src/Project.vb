@@ -386,6 +386,7 @@ Public Class Project
                                 If Hid.HidD_GetSerialNumberString(HIDHandle, StringBuffer, 126) Then
                                     SerialString = Marshal.PtrToStringAuto(StringBuffer)
                                 End If
+                                Marshal.FreeHGlobal(StringBuffer)
                                 ' In VB, a string compared to Nothing also matches "". An empty
                                 ' descriptor therefore shows as "N/A" too.
                                 If ManufacturerString = Nothing Then
@@ -473,6 +474,7 @@ Public Class Project
                     ' The device couldn't be opened.
 
                     ExclusiveAccess = True
+                    DeviceDetected = False
 
                 End If
             End If

@@ -227,6 +227,9 @@ Public Module Windows
         Dim FileName As String = Marshal.PtrToStringAnsi(lpFileName)
         Dim Device As Device = Devices.FirstOrDefault(Function(D) IsPresent(D) AndAlso String.Equals(D.Path, FileName, StringComparison.OrdinalIgnoreCase))
         If Device Is Nothing Then Return New IntPtr(INVALID_HANDLE_VALUE)
+        ' With HIDSTANDIN_HELD=1 another program holds the program's device: only opens with no
+        ' access rights succeed.
+        If Device Is ProjectDevice AndAlso dwDesiredAccess <> 0 AndAlso Environment.GetEnvironmentVariable("HIDSTANDIN_HELD") = "1" Then Return New IntPtr(INVALID_HANDLE_VALUE)
         Dim Stream As New FileStream(Device.SlavePath, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
         Dim Handle As IntPtr = Stream.SafeFileHandle.DangerousGetHandle
         Stream.SafeFileHandle.SetHandleAsInvalid()

@@ -88,12 +88,20 @@ Public Class FormTests
             Assert.False(Form.Button1.Enabled)
             Assert.False(Form.Button2.Enabled)
 
+            ' Found, but another program holds it: not connected, and searched again on arrival.
             Environment.SetEnvironmentVariable("HIDSTANDIN_UNPLUGGED", Nothing)
+            Environment.SetEnvironmentVariable("HIDSTANDIN_HELD", "1")
+            Windows.SendDeviceChange(Form, DeviceManagement.DBT_DEVICEARRIVAL, Device)
+            Assert.Equal("Status: Disconnected", Form.LabelStatus.Text)
+            Assert.False(Form.Button1.Enabled)
+
+            Environment.SetEnvironmentVariable("HIDSTANDIN_HELD", Nothing)
             Windows.SendDeviceChange(Form, DeviceManagement.DBT_DEVICEARRIVAL, Device)
             Assert.Equal("Status: Connected", Form.LabelStatus.Text)
             Assert.True(Form.Button2.Enabled)
         Finally
             Environment.SetEnvironmentVariable("HIDSTANDIN_UNPLUGGED", Nothing)
+            Environment.SetEnvironmentVariable("HIDSTANDIN_HELD", Nothing)
             CloseProject(Form)
         End Try
     End Sub
