@@ -27,7 +27,7 @@ Module Startup
         If Pause = True Then
             Console.WriteLine()
             Console.Write("Press ENTER to continue")
-            Dim Response As String = Console.ReadLine
+            Console.ReadLine()
         End If
     End Sub
     Public Declare Auto Function AllocConsole Lib "kernel32.dll" () As Boolean
